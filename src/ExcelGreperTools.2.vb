@@ -1,0 +1,36 @@
+Imports System.Management
+
+Partial Public Class ExcelGreperTools
+
+    ''' <summary>
+    ''' Must be set before G_MFolderl runs, or reading ActiveSheet throws.
+    ''' </summary>
+    Private appExcle As Microsoft.Office.Interop.Excel.Application
+
+    '正規表現オブジェクトの取得
+    Private Function getRegularExpressObject(ByVal str As Object) As Object
+
+        '正規表現オブジェクトの生成
+        getRegularExpressObject = CreateObject("VBScript.RegExp")
+
+        '正規表現
+        getRegularExpressObject.Pattern = str
+
+        'モード
+        '一致するすべてのパターンを検索します
+        getRegularExpressObject.Global = True
+
+    End Function
+
+    '検索対象フォルダ取得処理
+    Private Sub G_MFolderl()
+        Dim FLd As String
+
+        FLd = GetFolderPath("検索対象フォルダを選択してください。", False)
+        ' Cells(8, 3) is cell C8 of the active sheet; whatever GetFolderPath returns is written
+        ' there as is.
+        appExcle.ActiveSheet.Cells(8, 3).Value = FLd
+
+    End Sub
+
+End Class
