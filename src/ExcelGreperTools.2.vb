@@ -23,9 +23,10 @@ Partial Public Class ExcelGreperTools
     End Function
 
     '検索対象フォルダ取得処理
-    Private Sub G_MFolderl()
+    Public Sub G_MFolderl(app As Microsoft.Office.Interop.Excel.Application)
         Dim FLd As String
 
+        appExcle = app
         FLd = GetFolderPath("検索対象フォルダを選択してください。", False)
         ' Cells(8, 3) is cell C8 of the active sheet; whatever GetFolderPath returns is written
         ' there as is.

@@ -153,7 +153,7 @@ Partial Public Class ExcelGreperTools
                 ' This value from usePassword means skip the book; the jump to SearchEnd also
                 ' bypasses the Close below.
                 If G_inputPassWord = "このファイルをスキップ" Then
-                    appExcle.ActiveCell.Cells(daResultRow, 2) = appExcle.ActiveCell.Cells(daResultRow, 2).Value & "※このファイルのパスワードが不正のため、検索が中止しました。"
+                    ResultSheet.Cells(daResultRow, 2) = ResultSheet.Cells(daResultRow, 2).Value & "※このファイルのパスワードが不正のため、検索が中止しました。"
                     GoTo SearchEnd
                 ElseIf G_inputPassWord = "" Then
                     '   コマンドボタンを押下した場合、処理を中止する

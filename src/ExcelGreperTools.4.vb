@@ -148,6 +148,30 @@ Partial Public Class ExcelGreperTools
         gethulfstr = strbefore
     End Function
 
+    ''' <summary>
+    ''' Folds case unless upperLowerFlg is set, and full width to half width unless wideNarrowFlg is
+    ''' set, so that a binary comparison tells apart only what the options ask for.
+    ''' </summary>
+    Private Function StrOptionConv(ByVal strbefore As String, ByVal upperLowerFlg As Boolean, ByVal wideNarrowFlg As Boolean) As String
+        If Not wideNarrowFlg Then
+            strbefore = gethulfstr(strbefore)
+        End If
+        If Not upperLowerFlg Then
+            strbefore = LCase(strbefore)
+        End If
+        StrOptionConv = strbefore
+    End Function
+
+    ''' <summary>
+    ''' Clears an earlier search's results below the header row and makes 検索結果 the active sheet.
+    ''' </summary>
+    Private Sub sheetInit()
+        With ResultSheet
+            .Rows("2:65536").Delete()
+            .Activate()
+        End With
+    End Sub
+
     Private Function getSeirekiFormat(ByVal beforestr As String, ByVal seirekiflg As Boolean) As String
         Dim afstr As String = ""
         Dim gengou As Integer
@@ -403,9 +427,10 @@ Partial Public Class ExcelGreperTools
     End Function
 
 
-    Private Sub hyperLinksSet()
+    Public Sub hyperLinksSet(app As Excel.Application)
         Dim linkstr As String
         Dim linksubstr As String
+        appExcle = app
         ' F47 must hold text, because String.Replace throws on an empty or null search string. The
         ' replacement is ordinal and case-sensitive.
         linkstr = appExcle.Worksheets("抽出").Range("F47").Value
@@ -420,7 +445,7 @@ Partial Public Class ExcelGreperTools
         Dim hyperlinkaddress As String
         Dim hyperlinksubaddress As String
         Dim rngtgt As Excel.Range
-        If lastcell.Address = "A2" Then
+        If lastcell.Row < 2 Then
             MsgBox("見つかりません。",, "提示")
             Exit Sub
         End If
@@ -447,6 +472,32 @@ Partial Public Class ExcelGreperTools
         MsgBox("ハイパーリンク設定済み",, "提示")
     End Sub
 
+
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)>
+    Private Structure OpenFileName
+        Dim istructsize As Integer
+        Dim hwndowner As IntPtr
+        Dim hinstance As IntPtr
+        Dim lpstrfilter As String
+        Dim lpstrcustomfilter As String
+        Dim nmaxcustfilter As Integer
+        Dim nfilterindex As Integer
+        Dim lpstrfile As String
+        Dim nmaxfile As Integer
+        Dim lpstrfiletitle As String
+        Dim nmaxfiletitle As Integer
+        Dim lpstrinitialdir As String
+        Dim lpstrtitle As String
+        Dim flags As Integer
+        Dim nfileoffset As Short
+        Dim nfileextension As Short
+        Dim lpstrdefext As String
+        Dim lcustdata As IntPtr
+        Dim lpfnhook As IntPtr
+        Dim lptemplatename As String
+    End Structure
+
+    Private Declare Auto Function getopenfilename Lib "comdlg32.dll" Alias "GetOpenFileName" (ByRef pOpenfilename As OpenFileName) As Boolean
 
     Private Function g_getfilename(ByVal lnghwnd As Long, ByVal strfilter As String, ByVal strdefdir As String) As String
 

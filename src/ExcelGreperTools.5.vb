@@ -9,6 +9,8 @@ Partial Public Class ExcelGreperTools
 
 #Region "定数"
 	Private Const sw_showdefault = 10
+	Private Const ofn_shoehelp = &H10
+	Private Const vbRed = &HFF
 #End Region
 
 #Region "変数"
@@ -47,6 +49,34 @@ Partial Public Class ExcelGreperTools
 	'要素が既にトリムされているか判定するフラグ
 	Private slWithTrim As Boolean
 	Private size As Long
+	'区切った要素
+	Private slList() As String
+
+	'ライセンス
+	Private versionType As String
+	Private selectLicenseFileFullPath As String
+	Private selectLicenseFileName As String
+	Private Init_Flg As Boolean
+	Private G_PassWord As String
+
+	'検索条件
+	Private ResultSheet As Excel.Worksheet
+	Private ResultSheetNum As Long
+	Private ToolBookname As String
+	Private ToolSheetName As String
+	Private SheetNoWK As String
+	Private Gyou_From As Long
+	Private Gyou_To As Long
+	Private TextSelectFlg As Boolean
+	Private ChartSelectFlg As Boolean
+	Private RegularExpressionFlg As Boolean
+	Private upperLowerFlg As Boolean
+	Private wideNarrowFlg As Boolean
+	Private Key_Table() As String
+	Private RegKey_table() As Object
+	Private FlgNotsearch As Boolean
+	Private DocBook As Excel.Workbook
+	Private DocSheet As Excel.Worksheet
 #End Region
 
 #Region "機能"
@@ -604,5 +634,21 @@ err:
 			AddElement(getelement(lIndex))
 		Next lIndex
 	End Sub
+
+	''' <summary>
+	''' Splits strCsv at strDelimiter into at most lngLimit elements (0: all of them), trimmed when
+	''' withTrim is set; size holds their count.
+	''' </summary>
+	Private Sub addlistcsv(ByVal strCsv As String, ByVal withTrim As Boolean, ByVal strDelimiter As String, ByVal lngLimit As Long)
+		slList = Split(strCsv, strDelimiter, If(lngLimit = 0, -1, lngLimit))
+		If withTrim Then
+			slList = slList.Select(Function(strElement) Trim(strElement)).ToArray()
+		End If
+		size = UBound(slList) + 1
+	End Sub
+
+	Private Function getelement(ByVal lngIndex As Long) As String
+		Return slList(lngIndex)
+	End Function
 #End Region
 End Class

@@ -487,4 +487,37 @@ LicenseChecked:
         End If
     End Sub
 
+    'プロダクトキーの復号(復号できない場合は空文字)
+    Private Function DecryptTripleDES(ByVal str As String) As String
+        Try
+            Using des As New TripleDESCryptoServiceProvider()
+                des.Key = Encoding.ASCII.GetBytes("ExcelGreper/TripleDES/24")
+                des.IV = Encoding.ASCII.GetBytes("Greper08")
+                Dim source As Byte() = Convert.FromBase64String(str)
+                Return Encoding.UTF8.GetString(des.CreateDecryptor().TransformFinalBlock(source, 0, source.Length))
+            End Using
+        Catch ex As Exception
+            Return ""
+        End Try
+    End Function
+
+    'プロダクトキーの書式チェック:(1)版 0～3、(2)(3)有効期間 yyyyMMdd、(5)MACアドレス
+    Private Function licenseKeyFormatCheck(ByVal vContents() As String) As Boolean
+        Dim day As Date
+        If UBound(vContents) < 5 OrElse Not vContents(1) Like "[0-3]" Then
+            Return False
+        End If
+        For Each strDay As String In {vContents(2), vContents(3)}
+            If Not Date.TryParseExact(strDay, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, day) Then
+                Return False
+            End If
+        Next
+        Return RegularExpressions.Regex.IsMatch(vContents(5), "^[0-9A-F]{2}(-[0-9A-F]{2}){5}$", RegularExpressions.RegexOptions.IgnoreCase)
+    End Function
+
+    'パスのファイル名部分
+    Private Function GetFileName(ByVal strPath As String) As String
+        Return Mid(strPath, InStrRev(strPath.Replace("/", "\"), "\") + 1)
+    End Function
+
 End Class
