@@ -39,7 +39,8 @@ Friend Class Dialogs
                 dialog.Controls.OfType(Of Forms.Control)().First(Function(c) TypeOf c Is Forms.TextBox OrElse
                     (TypeOf c Is Forms.ComboBox AndAlso CType(c, Forms.ComboBox).DropDownStyle <> Forms.ComboBoxStyle.DropDownList)).Text = parts(0)
             End If
-            dialog.Controls.OfType(Of Forms.Button)().First(Function(b) b.Text = parts.Last()).PerformClick()
+            Dim button = dialog.Controls.OfType(Of Forms.Button)().FirstOrDefault(Function(b) b.Text = parts.Last())
+            If button Is Nothing Then dialog.Close() Else button.PerformClick()
         Next
     End Sub
 
@@ -95,10 +96,18 @@ Friend Module Harness
     ''' <summary>
     ''' Runs the search as selectExcute does behind the licence check: the fields it sets from
     ''' 検索条件 (all sheets, every row, plain text folded in case and width, the given keys, every
-    ''' book), changed by options, then g_getpath, g_getproject, sheetInit and editexcute.
+    ''' book), changed by options, then g_getpath, g_getproject, sheetInit and editexcute. Without
+    ''' dialogs, any dialog that opens fails the test.
     ''' </summary>
-    Public Function RunSearch(folder As String, keys As String(), dialogs As Dialogs, Optional options As Action(Of ExcelGreperTools) = Nothing) As Worksheet
-        Dim app = OpenToolBook()
+    Public Function RunSearch(folder As String, keys As String(), Optional options As Action(Of ExcelGreperTools) = Nothing, Optional app As Application = Nothing, Optional dialogs As Dialogs = Nothing) As Worksheet
+        If dialogs Is Nothing Then
+            Using unexpected As New Dialogs()
+                Dim found = RunSearch(folder, keys, options, app, unexpected)
+                Assert.Empty(unexpected.Texts)
+                Return found
+            End Using
+        End If
+        app = If(app, OpenToolBook())
         Dim tools As New ExcelGreperTools()
         SetField(tools, "appExcle", app)
         SetField(tools, "workbook", app.ActiveWorkbook)
@@ -122,14 +131,15 @@ Friend Module Harness
         Return result
     End Function
 
-    ''' <summary>The texts of a result row from column A to the last filled one.</summary>
+    ''' <summary>The texts of a result row from column A to the last filled one, joined by "|".</summary>
     Public Function RowText(sheet As Worksheet, row As Integer) As String
-        Dim texts = Enumerable.Range(1, 12).Select(Function(c) CType(sheet.Cells(row, c), Range).ToString()).ToList()
-        Return String.Join("|", texts).TrimEnd("|"c)
+        Return String.Join("|", Enumerable.Range(1, 12).Select(Function(c) CType(sheet.Cells(row, c), Range).ToString())).TrimEnd("|"c)
     End Function
 
-    Public Function Cell(sheet As Worksheet, address As String) As Range
-        Return sheet.Range(address)
+    ''' <summary>Column C of every hit row ("sheet&lt;第n行&gt;"), then its key and text found.</summary>
+    Public Function Hits(result As Worksheet) As String()
+        Return Enumerable.Range(3, 40).Where(Function(r) RowText(result, r).StartsWith("|")).
+            Select(Function(r) String.Join("|", RowText(result, r).Split("|"c).Skip(2).Take(3))).ToArray()
     End Function
 
 End Module
