@@ -3,7 +3,7 @@ Imports System.Management
 Partial Public Class ExcelGreperTools
 
     ''' <summary>
-    ''' Must be set before G_MFolderl runs, or reading ActiveSheet throws.
+    ''' Set from the Application that each start (selectExcute, G_MFolderl, hyperLinksSet) is given.
     ''' </summary>
     Private appExcle As Microsoft.Office.Interop.Excel.Application
 

@@ -17,7 +17,6 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlDeleteShiftDirection
-        xlShiftToLeft = -4159
         xlShiftUp = -4162
     End Enum
 
@@ -87,7 +86,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property FileDialog(fileDialogType As Global.Microsoft.Office.Core.MsoFileDialogType) As Global.Microsoft.Office.Core.FileDialog
             Get
-                Return New Global.Microsoft.Office.Core.FileDialog(fileDialogType)
+                Return New Global.Microsoft.Office.Core.FileDialog()
             End Get
         End Property
 
@@ -154,14 +153,12 @@ Namespace Microsoft.Office.Interop.Excel
         Friend ReadOnly SheetList As New List(Of Worksheet)
         Friend ReadOnly Window As New Window()
         Friend ActiveSheet As Worksheet
-        Private ProtectedWith As Object
+        Friend ReadOnly FullName As String
 
         Friend Sub New(app As Application, fullName As String)
             Me.App = app
             Me.FullName = fullName
         End Sub
-
-        Public ReadOnly Property FullName As String
 
         ''' <summary>Excel takes "\" as the separator, so "/data/dir\Book.xlsx" is named "Book.xlsx" in "/data/dir".</summary>
         Public ReadOnly Property Name As String
@@ -192,12 +189,11 @@ Namespace Microsoft.Office.Interop.Excel
             App.Active = Me
         End Sub
 
+        ''' <summary>Protection is not enforced by the stand-in.</summary>
         Public Sub Protect(Optional Password As Object = Nothing)
-            ProtectedWith = Password
         End Sub
 
         Public Sub Unprotect(Optional Password As Object = Nothing)
-            ProtectedWith = Nothing
         End Sub
 
         ''' <summary>Closing returns to the book opened before this one.</summary>
@@ -302,7 +298,6 @@ Namespace Microsoft.Office.Interop.Excel
         Friend CellMap As New Dictionary(Of Long, Cell)
         Friend RowMap As New Dictionary(Of Integer, RowFormat)
         Friend ReadOnly Merges As New List(Of Range)
-        Private ProtectedWith As Object
 
         Friend Sub New(parent As Workbook, name As String)
             Me.Parent = parent
@@ -420,13 +415,12 @@ Namespace Microsoft.Office.Interop.Excel
             Activate()
         End Sub
 
+        ''' <summary>Protection is not enforced by the stand-in.</summary>
         Public Sub Protect(Optional Password As Object = Nothing, Optional DrawingObjects As Object = Nothing, Optional Contents As Object = Nothing,
                            Optional Scenarios As Object = Nothing, Optional AllowFormattingRows As Object = Nothing)
-            ProtectedWith = Password
         End Sub
 
         Public Sub Unprotect(Optional Password As Object = Nothing)
-            ProtectedWith = Nothing
         End Sub
 
         ''' <summary>Puts a copy of the sheet, named as Excel names it ("雛形 (2)"), before Before.</summary>
@@ -820,13 +814,9 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class Hyperlink
         Public Property Address As String
         Public Property SubAddress As String
-        Public Property ScreenTip As String
-        Public Property TextToDisplay As String
     End Class
 
     Public Class Hyperlinks
-        Implements IEnumerable
-
         Private ReadOnly Area As Range
 
         Friend Sub New(area As Range)
@@ -856,7 +846,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function Add(Anchor As Object, Address As String, Optional SubAddress As Object = Nothing, Optional ScreenTip As Object = Nothing,
                             Optional TextToDisplay As Object = Nothing) As Object
             Dim target = CType(Anchor, Range)
-            Dim link As New Hyperlink With {.Address = Address, .SubAddress = If(CStr(SubAddress), ""), .ScreenTip = CStr(ScreenTip), .TextToDisplay = CStr(TextToDisplay)}
+            Dim link As New Hyperlink With {.Address = Address, .SubAddress = If(CStr(SubAddress), "")}
             target.Sheet.GetCell(target.R1, target.C1, True).Link = link
             If TextToDisplay IsNot Nothing Then
                 target.Value = TextToDisplay
@@ -864,10 +854,6 @@ Namespace Microsoft.Office.Interop.Excel
                 target.Value = Address
             End If
             Return link
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Links().GetEnumerator()
         End Function
     End Class
 

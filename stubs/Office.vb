@@ -5,26 +5,19 @@ Imports System.Windows.Forms
 Namespace Microsoft.Office.Core
 
     Public Enum MsoFileDialogType
-        msoFileDialogOpen = 1
-        msoFileDialogSaveAs = 2
         msoFileDialogFilePicker = 3
-        msoFileDialogFolderPicker = 4
     End Enum
 
     Public Enum MsoShapeType
         msoGroup = 6
     End Enum
 
+    ''' <summary>The file picker, the one kind ExcelGreper asks for.</summary>
     Public Class FileDialog
-        Public ReadOnly Property DialogType As MsoFileDialogType
         Public Property Title As String = ""
         Public Property InitialFileName As String = ""
         Public ReadOnly Property Filters As New List(Of String)
         Public ReadOnly Property SelectedItems As New List(Of String)
-
-        Friend Sub New(dialogType As MsoFileDialogType)
-            Me.DialogType = dialogType
-        End Sub
 
         ''' <summary>-1 when one or more files are chosen, 0 on cancel.</summary>
         Public Function Show() As Integer
