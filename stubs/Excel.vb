@@ -112,8 +112,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Default Public ReadOnly Property Item(Index As Object) As Workbook
             Get
-                If TypeOf Index Is String Then Return Books.First(Function(b) String.Equals(b.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                Return Books(CInt(Index) - 1)
+                Return Books.First(Function(b) String.Equals(b.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
             End Get
         End Property
 
@@ -122,7 +121,7 @@ Namespace Microsoft.Office.Interop.Excel
                              Optional Format As Object = Nothing, Optional Password As Object = Nothing) As Workbook
             Dim book As New Workbook(App, Filename)
             Using stream = File.OpenRead(Filename)
-                Using reader = ExcelReaderFactory.CreateReader(stream, New ExcelReaderConfiguration With {.Password = If(Password Is Nothing, Nothing, CStr(Password))})
+                Using reader = ExcelReaderFactory.CreateReader(stream, New ExcelReaderConfiguration With {.Password = CStr(Password)})
                     Do
                         Dim sheet As New Worksheet(book, reader.Name)
                         sheet.Visible = If(reader.VisibleState = "visible", XlSheetVisibility.xlSheetVisible,
@@ -475,12 +474,8 @@ Namespace Microsoft.Office.Interop.Excel
                 Dim index = CInt(RowIndex)
                 If ColumnIndex Is Nothing AndAlso Kind = "R"c Then Return New Range(Sheet, R1 + index - 1, C1, R1 + index - 1, C2)
                 If ColumnIndex Is Nothing AndAlso Kind = "L"c Then Return New Range(Sheet, R1, C1 + index - 1, R2, C1 + index - 1)
-                Dim row = index, column = CInt(If(ColumnIndex, 1))
-                If ColumnIndex Is Nothing Then
-                    row = (index - 1) \ (C2 - C1 + 1) + 1
-                    column = (index - 1) Mod (C2 - C1 + 1) + 1
-                End If
-                Return New Range(Sheet, R1 + row - 1, C1 + column - 1, R1 + row - 1, C1 + column - 1)
+                Dim column = CInt(ColumnIndex)
+                Return New Range(Sheet, R1 + index - 1, C1 + column - 1, R1 + index - 1, C1 + column - 1)
             End Get
             Set(value As Object)
                 CType(Item(RowIndex, ColumnIndex), Range).Value = value
