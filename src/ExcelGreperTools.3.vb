@@ -184,7 +184,7 @@ Partial Public Class ExcelGreperTools
 
             ' The sheet count is read after noDisplaySheetDelete, so it reflects whatever that
             ' call leaves in the book.
-            daSheetCount = DocBook.Sheets.Count
+            daSheetCount = DocBook.Worksheets.Count
 
 
             '問題対応地央開発 SG-16 検索でシートに記録 start
@@ -285,13 +285,14 @@ Partial Public Class ExcelGreperTools
                             DocBook.Name & "[" & DocSheet.Name & "] の情報を読み込んでいます"
 
                         ' In this mode the window is copied to column F without testing any key,
-                        ' and one linked line is written per sheet row.
-                        If FlgNotsearch Then
+                        ' and one linked line is written per sheet row. A window that misses the
+                        ' used range goes to the Else branch, whose IsNothing test skips it.
+                        If FlgNotsearch And Not IsNothing(daSearchRange) Then
                             'シートの内容を設定する
                             daSearchSheet = daSearchRange
                             sourcelin = ResultSheet.Cells(daResultRow + 1, 6)
                             daSearchSheet.Copy(sourcelin)
-                            For daSearchRow = daRetsuFrom To daRetsuTo
+                            For daSearchRow = daSearchRange.Row To daSearchRange.Row + daSearchRange.Rows.Count - 1
                                 daResultRow = daResultRow + 1
                                 With ResultSheet
                                     .Hyperlinks.Add(.Cells(daResultRow, 2), strFilename, "'" & DocSheet.Name & "'!" & _
@@ -311,7 +312,7 @@ Partial Public Class ExcelGreperTools
                             daSearchFullAddress = daSearchRange
                             ' Unmerging lets each cell be read and highlighted on its own; the
                             ' book is closed without saving, so the source file keeps its merges.
-                            daSearchRange.Cells.UnMerge()
+                            If Not IsNothing(daSearchRange) Then daSearchRange.Cells.UnMerge()
 
                             '検索結果を書き込む配列の初期化
                             ReDim daAddrHandle(0)
@@ -599,7 +600,7 @@ Partial Public Class ExcelGreperTools
                             ' Cell comments are also members of Shapes, so clearing them keeps
                             ' them out of the shape search; A1:IV65536 is the full 256-column,
                             ' 65536-row grid.
-                            If .Comments.Count > 1 Then
+                            If .Comments.Count > 0 Then
                                 .Range("a1:iv65536").ClearComments()
                             End If
 
@@ -623,7 +624,9 @@ Partial Public Class ExcelGreperTools
                                     For daShapeCounted = 1 To daShapeCount
                                         If .Shapes.Item(daShapeCounted).Type = MsoShapeType.msoGroup Then
                                             .Shapes.Item(daShapeCounted).Ungroup()
-                                            daDeleted = True
+                                            ' A group that could not be ungrouped leaves the count
+                                            ' as it was, so the loop ends once no group comes apart.
+                                            daDeleted = .Shapes.Count <> daShapeCount
                                         End If
                                     Next
 
@@ -677,7 +680,7 @@ Partial Public Class ExcelGreperTools
                                         Else
                                             '通常検索
                                             For daKey1 = 1 To UBound(Key_Table)
-                                                If InStr(1, daShapeM, Key_Table(daKey1), vbTextCompare) > 0 Then
+                                                If InStr(1, StrOptionConv(daShapeM, upperLowerFlg, wideNarrowFlg), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg), vbBinaryCompare) > 0 Then
                                                     daSearchData = True
                                                     Exit For
                                                 End If
@@ -688,7 +691,7 @@ Partial Public Class ExcelGreperTools
                                             daResultRow = daResultRow + 1
                                             With ResultSheet
                                                 .Hyperlinks.Add(.Cells(daResultRow, 2), DocBook.Path & "\" & DocBook.Name, _
-                                                                DocSheet.Name & "!" & daShapes.TopLeftCell.Address, , _
+                                                                "'" & DocSheet.Name & "'!" & daShapes.TopLeftCell.Address, , _
                                                                 DocSheet.Name & "<図形:" & daShapeLeftCell & ">")
 
                                                 ' 409 points is Excel's maximum row height; other
@@ -704,7 +707,7 @@ Partial Public Class ExcelGreperTools
                                             'Copy
                                             daShapes.Copy()
                                             ' 図形を貼り付ける
-                                            ResultSheet.Paste(appExcle.Cells(daResultRow, 3))
+                                            ResultSheet.Paste(ResultSheet.Cells(daResultRow, 3))
                                             ' The pasted shape is taken to be the last one in the
                                             ' collection.
                                             daIdx = ResultSheet.Shapes.Count
@@ -727,6 +730,7 @@ Partial Public Class ExcelGreperTools
                             End If
 
                         End With
+                        daRowDel = ""
                     End If
 
                     ' Only the all-sheets marker steps through the sheets; the loop ends after the

@@ -73,7 +73,7 @@ Partial Public Class ExcelGreperTools
     End Function
 
 
-    Private Sub addarray(ByVal strarray() As String,
+    Private Sub addarray(ByRef strarray() As String,
                     ByVal pulsnum As Integer)
 
         ReDim Preserve strarray(UBound(strarray) + pulsnum)
@@ -257,12 +257,14 @@ Partial Public Class ExcelGreperTools
         If IsNumeric(kingaku) Then
             kingakunum = kingaku
             afstr = kingakunum
-            lastlen = Len(afstr)
+            ' Only the digits before the decimal point are grouped; the fraction follows as it is.
+            lastlen = InStr(afstr & ".", ".") - 1
+            tmpstr = Mid(afstr, lastlen + 1)
             For i = 1 To lastlen
                 tmpstr = Mid(afstr, lastlen - i + 1, 1) & tmpstr
                 ' Counting from the right, a comma goes before every third digit except the
-                ' leftmost, so "1234567" becomes "1,234,567".
-                If i < lastlen And i Mod 3 = 0 Then
+                ' leftmost, so "1234567" becomes "1,234,567" and "-123456.5" "-123,456.5".
+                If i < lastlen AndAlso i Mod 3 = 0 AndAlso Mid(afstr, lastlen - i, 1) <> "-" Then
                     tmpstr = "," & tmpstr
                 End If
             Next
@@ -531,7 +533,7 @@ Partial Public Class ExcelGreperTools
         End With
     End Function
 
-    Private Function g_getpathname(ByVal strfullpath As String, ByVal strpath As String, ByVal strFileName As String) As String
+    Private Function g_getpathname(ByVal strfullpath As String, ByRef strpath As String, ByRef strFileName As String) As String
         Dim startpos As Integer
         Dim tmppos As Integer
         Dim nextpos As Integer
@@ -542,6 +544,9 @@ Partial Public Class ExcelGreperTools
         startpos = 1
         tmppos = 1
         dirdlmchar = 999
+        ' The search for the last "\" starts at the first character.
+        nextpos = 1
+        filncode = 1
 
         Do While nextpos <> 0
             nextpos = InStr(filncode, strfullpath, "\")

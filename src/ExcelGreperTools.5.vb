@@ -115,6 +115,7 @@ Partial Public Class ExcelGreperTools
 
 			Return True
 		End If
+		Return False
 err:
 		If MSGBOX_Flg = True Then
 			MsgBox("EXCELファイルの読み込みが失敗しました。" & vbLf & G_Path(lngIndex) & f.Name, , "提示")
@@ -188,7 +189,7 @@ err:
 		Dim strcheck As String = ""
 		Dim varItem As Object
 
-		fd = appExcle.FileDialog(Microsoft.Office.Core.MsoFileDialogType.msoFileDialogFilePicker)
+		fd = appExcle.FileDialog(Microsoft.Office.Core.MsoFileDialogType.msoFileDialogFolderPicker)
 		With fd
 			.Title = strtitle
 			.InitialFileName = ""
@@ -311,6 +312,8 @@ err:
 		' The current drive is moved to C: so it no longer points at the temporary drive.
 		ChDrive("c:")
 		Dir(".\DummyFile")
+		'ドライブの切断
+		daNwObject.RemoveNetworkDrive(getdrivechar(chardrive))
 		'ネットワークドライブの更新
 		daNwDrives = daNwObject.EnumNetworkDrives()
 		'一時ドライブ切断
@@ -431,7 +434,7 @@ err:
 		On Error GoTo err
 
 		tgtFilePath = getshortestpath(tgtFilePath)
-		Call addlistcsv(tgtFilePath, False, "/", 0)
+		Call addlistcsv(tgtFilePath, False, "\", 0)
 
 		If Left(tgtFilePath, 2) = "\\" Then
 			'サーバをカレントとする
@@ -491,6 +494,9 @@ err:
 		Dim curIndex As Long
 		Dim lastIndex As Long
 		Dim rtDir As String
+		' The target's elements are kept while the current folder is split, and put back at the end.
+		Dim tgtList() As String = slList
+		Dim tgtSize As Long = size
 
 		'現在のフォルダを基準とする
 		rtDir = CurDir()
@@ -498,7 +504,7 @@ err:
 
 		'現在のディレクトリとターゲットとの共通長さ
 		For curIndex = 0 To size - 1
-			If size <= curIndex OrElse StrComp(getelement(curIndex), getelement(curIndex), vbTextCompare) <> 0 Then
+			If tgtSize <= curIndex OrElse StrComp(tgtList(curIndex), getelement(curIndex), vbTextCompare) <> 0 Then
 				Exit For
 			End If
 		Next
@@ -523,6 +529,8 @@ err:
 		Else
 			getnextdirindex = curIndex + 1
 		End If
+		slList = tgtList
+		size = tgtSize
 	End Function
 
 	'フォルダの存在チェック

@@ -86,7 +86,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property FileDialog(fileDialogType As Global.Microsoft.Office.Core.MsoFileDialogType) As Global.Microsoft.Office.Core.FileDialog
             Get
-                Return New Global.Microsoft.Office.Core.FileDialog()
+                Return New Global.Microsoft.Office.Core.FileDialog(fileDialogType)
             End Get
         End Property
 

@@ -1,6 +1,7 @@
 ' Stand-ins for Windows' scripting objects that ExcelGreper makes with CreateObject:
 ' VBScript.RegExp on System.Text.RegularExpressions, Scripting.FileSystemObject on System.IO, and
-' WScript.Network, which lists the drives mapped through it (this machine starts with none).
+' WScript.Network, which lists the drives mapped and removed through it (this machine starts with
+' none).
 Imports System.IO
 Imports System.Text.RegularExpressions
 
@@ -93,6 +94,10 @@ Namespace WScript
         Public Sub MapNetworkDrive(LocalName As String, RemoteName As String)
             Mapped.Add(LocalName)
             Mapped.Add(RemoteName)
+        End Sub
+
+        Public Sub RemoveNetworkDrive(Name As String)
+            Mapped.RemoveRange(Mapped.IndexOf(Name), 2)
         End Sub
     End Class
 

@@ -4,11 +4,10 @@ Imports Xunit
 Public Class FolderAndLinksTests
 
     <Fact>
-    Public Sub FolderPickWritesTheChosenPathIntoC8()
-        Dim chosen = IO.Path.Combine(NewFolder(), "Book1.xlsx")
-        IO.File.WriteAllText(chosen, "")
+    Public Sub FolderPickWritesTheChosenFolderIntoC8()
+        Dim chosen = NewFolder()
         Dim app = OpenToolBook()
-        Using New Dialogs(chosen & "|Open")
+        Using New Dialogs(chosen & "|OK")
             Call New ExcelGreperTools().G_MFolderl(app)
         End Using
         Assert.Equal(chosen, CType(app.ActiveSheet, Worksheet).Range("C8").Value)

@@ -8,8 +8,8 @@ Imports Xunit
 
 ''' <summary>
 ''' Answers the dialogs that open while it lives, from a Windows Forms timer: each answer is the
-''' caption of the button to click, or "text|button" to type the text first. Texts records what
-''' each dialog said.
+''' caption of the button to click, or "text|button" to type the text first (in a folder browser,
+''' to select the folder of that path). Texts records what each dialog said.
 ''' </summary>
 Friend Class Dialogs
     Implements IDisposable
@@ -35,7 +35,10 @@ Friend Class Dialogs
                 Continue For
             End If
             Dim parts = Answers.Dequeue().Split("|"c)
-            If parts.Length = 2 Then
+            Dim tree = dialog.Controls.OfType(Of Forms.TreeView)().FirstOrDefault()
+            If parts.Length = 2 AndAlso tree IsNot Nothing Then
+                tree.SelectedNode = FolderNode(tree.Nodes, parts(0))
+            ElseIf parts.Length = 2 Then
                 dialog.Controls.OfType(Of Forms.Control)().First(Function(c) TypeOf c Is Forms.TextBox OrElse
                     (TypeOf c Is Forms.ComboBox AndAlso CType(c, Forms.ComboBox).DropDownStyle <> Forms.ComboBoxStyle.DropDownList)).Text = parts(0)
             End If
@@ -43,6 +46,20 @@ Friend Class Dialogs
             If button Is Nothing Then dialog.Close() Else button.PerformClick()
         Next
     End Sub
+
+    ''' <summary>Expands the folder browser's nodes down to the one tagged with the path.</summary>
+    Private Shared Function FolderNode(nodes As Forms.TreeNodeCollection, path As String) As Forms.TreeNode
+        For Each node As Forms.TreeNode In nodes
+            Dim tag = CStr(node.Tag)
+            If tag = path Then Return node
+            If tag = "Desktop://" OrElse tag = "MyComputer://" OrElse (tag <> "" AndAlso path.StartsWith(tag)) Then
+                node.Expand()
+                Dim found = FolderNode(node.Nodes, path)
+                If found IsNot Nothing Then Return found
+            End If
+        Next
+        Return Nothing
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Ticker.Dispose()

@@ -60,14 +60,17 @@ Public Class SearchTests
     <Fact>
     Public Sub OnlyTheRowsInRangeAreSearched()
         WriteBook(BookPath("Book1.xlsx"), ("Sheet1", False, {"needle", "needle", "needle"}))
-        Assert.Equal({"Sheet1<第2行>|needle|needle"}, Hits(RunSearch(Folder, {"needle"}, Sub(tools)
-                                                                                            SetField(tools, "Gyou_From", 2L)
-                                                                                            SetField(tools, "Gyou_To", 2L)
-                                                                                        End Sub)))
-        Assert.Empty(Hits(RunSearch(Folder, {"needle"}, Sub(tools)
-                                                            SetField(tools, "Gyou_From", 5L)
-                                                            SetField(tools, "Gyou_To", 9L)
-                                                        End Sub)))
+        WriteBook(BookPath("Book2.xlsx"), ("Sheet1", False, {"", "", "", "needle"}))
+        Dim rows = Function(first As Long, last As Long) New Action(Of ExcelGreperTools)(Sub(tools)
+                                                                                             SetField(tools, "Gyou_From", first)
+                                                                                             SetField(tools, "Gyou_To", last)
+                                                                                         End Sub)
+        Assert.Equal({"Sheet1<第2行>|needle|needle"}, Hits(RunSearch(Folder, {"needle"}, rows(2, 2))))
+        Assert.Empty(Hits(RunSearch(Folder, {"needle"}, rows(5, 9))))
+        ' Rows 1 to 2 lie above Book2's used rows: it gives nothing, with keys or without, and no error.
+        Assert.Equal({"Sheet1<第1行>|needle|needle", "Sheet1<第2行>|needle|needle"}, Hits(RunSearch(Folder, {"needle"}, rows(1, 2))))
+        Dim copied = RunSearch(Folder, {}, rows(1, 2))
+        Assert.Equal({"|Book1.xlsx|Sheet1<第2行>|||needle", "☆", ""}, {RowText(copied, 4), RowText(copied, 5).Split("|"c)(0), RowText(copied, 6)})
     End Sub
 
     <Fact>
@@ -93,7 +96,9 @@ Public Class SearchTests
                                                                         SetField(tools, "G_SelectofFileName", {"", "book2.xls", "book2.xlsx", "book2.xlt"})
                                                                     End Sub)))
         Dim missing As New ExcelGreperTools()
+        SetField(missing, "MSGBOX_Flg", True)
         Assert.False(CBool(CallPrivate(missing, "g_getpath", BookPath("missing"))))
+        Assert.False(CBool(CallPrivate(missing, "g_getproject")))
     End Sub
 
     <Fact>
