@@ -98,7 +98,7 @@ Partial Public Class ExcelGreperTools
 			ReDim G_ProjectName(0)
 			ReDim G_Projectpath(0)
 
-			FSO = CreateObject("scripting.filesystemobject")
+			FSO = CreateObject("Scripting.FileSystemObject")
 
 			For lngIndex = 1 To UBound(G_Path)
 				e = FSO.getfolder(G_Path(lngIndex))

@@ -598,7 +598,7 @@ Partial Public Class ExcelGreperTools
             GoTo SKIPSUBFOLDERSEARCH
         End If
         '一旦検索するフォルダをすべて、取り込む。
-        Dim fobj As Object = CreateObject("scripting.filesystemobject")
+        Dim fobj As Object = CreateObject("Scripting.FileSystemObject")
         ' Each pass expands the unmarked entries and appends their subfolders. The loop ends after
         ' a pass that finds no new subfolders.
         Do While getpfolder = True

@@ -9,8 +9,8 @@ Partial Public Class ExcelGreperTools
 
     Private Sub editexcute()
 
-        daFsObject = CreateObject("Scripting.FilesystemObject")
-        daNwObject = CreateObject("WScript.NetWork")
+        daFsObject = CreateObject("Scripting.FileSystemObject")
+        daNwObject = CreateObject("WScript.Network")
         daNwDrives = daNwObject.EnumNetworkDrives
         daPathLimitSize = 255
         daPathLimitLength = 255
@@ -69,9 +69,8 @@ Partial Public Class ExcelGreperTools
 
         daExecuteEvalu = ResultSheet.Cells(65536, 3)
 
-        ' The xlShiftUp constant has the same value as xlUp, so this walks up column C from row
-        ' 65536 to the last used row, and new results go below it.
-        daResultRow = daExecuteEvalu.End(XlDeleteShiftDirection.xlShiftUp).Row
+        ' This walks up column C from row 65536 to the last used row, and new results go below it.
+        daResultRow = daExecuteEvalu.End(XlDirection.xlUp).Row
 
         '前回結果をオートフィルタを解除する
         If ResultSheet.AutoFilterMode Then
@@ -111,7 +110,7 @@ Partial Public Class ExcelGreperTools
             With ResultSheet
                 .Cells(daResultRow, 2) = wkmtyw
                 With .Cells(daResultRow, 2)
-                    .HorizontalAlignment = Microsoft.Office.Interop.Excel.Constants.xlBoth
+                    .HorizontalAlignment = Microsoft.Office.Interop.Excel.Constants.xlGeneral
                     .VerticalAlignment = Microsoft.Office.Interop.Excel.Constants.xlBottom
 
                     .WrapText = False
@@ -235,7 +234,7 @@ Partial Public Class ExcelGreperTools
                     ' This formatting and the other edits below are made in the opened book only,
                     ' which is closed without saving.
                     With DocSheet.Cells
-                        .HorizontalAlignment = Microsoft.Office.Interop.Excel.Constants.xlBoth
+                        .HorizontalAlignment = Microsoft.Office.Interop.Excel.Constants.xlGeneral
                         .ShrinkToFit = False
                         .WrapText = False
                         .AddIndent = False
@@ -355,7 +354,7 @@ Partial Public Class ExcelGreperTools
                                                         '背景色を設定する
                                                         With daSearchCell.Interior
                                                             .ColorIndex = 27
-                                                            .Pattern = Microsoft.Office.Interop.Excel.Constants.xlBoth
+                                                            .Pattern = Microsoft.Office.Interop.Excel.Constants.xlSolid
                                                         End With
 
 
@@ -423,7 +422,7 @@ Partial Public Class ExcelGreperTools
                                                         '背景色を設定する
                                                         With daSearchCell.Interior
                                                             .ColorIndex = 27
-                                                            .Pattern = Microsoft.Office.Interop.Excel.Constants.xlBoth
+                                                            .Pattern = Microsoft.Office.Interop.Excel.Constants.xlSolid
                                                         End With
 
                                                         '文字型を設定する
@@ -764,7 +763,7 @@ SearchEnd:
 
         '問題対応地央開発 SG-24 検索完了後中央寄せの解除 start
         With ResultSheet.Cells
-            .HorizontalAlignment = Microsoft.Office.Interop.Excel.Constants.xlBoth
+            .HorizontalAlignment = Microsoft.Office.Interop.Excel.Constants.xlGeneral
 
             .ShrinkToFit = False
             .WrapText = False

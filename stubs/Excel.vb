@@ -16,10 +16,6 @@ Namespace Microsoft.Office.Interop.Excel
         xlUp = -4162
     End Enum
 
-    Public Enum XlDeleteShiftDirection
-        xlShiftUp = -4162
-    End Enum
-
     Public Enum XlSheetVisibility
         xlSheetVisible = -1
         xlSheetHidden = 0
@@ -35,7 +31,8 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum Constants
-        xlBoth = 1
+        xlGeneral = 1
+        xlSolid = 1
         xlBottom = -4107
         xlContext = -5002
     End Enum
@@ -69,12 +66,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property ActiveWindow As Window
             Get
                 Return Active.Window
-            End Get
-        End Property
-
-        Public ReadOnly Property Cells As Range
-            Get
-                Return Active.ActiveSheet.Cells
             End Get
         End Property
 
