@@ -8,7 +8,6 @@ Imports Office = Microsoft.Office.Core
 Partial Public Class ExcelGreperTools
 
 #Region "定数"
-	Private Const sw_showdefault = 10
 	Private Const ofn_shoehelp = &H10
 	Private Const vbRed = &HFF
 #End Region
@@ -250,7 +249,7 @@ err:
 					chardrive = Mid("ABCDEFGHIJKLMNOPQRSTUVWXYZ", iIndex, 1)
 					If Not IsExistsDrive(chardrive) Then Exit For
 					If iIndex = Len("ABCDEFGHIJKLMNOPQRSTUVWXYZ") Then
-						daErrorMsg = "一時ドライブが接続失敗しました。（" & Mid("ABCDEFGHIJKLMNOPQRSTUVWXYZ", sw_showdefault) & "以降のドライブ文字が全て使用済みです。"
+						daErrorMsg = "一時ドライブが接続失敗しました。（" & Mid("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 10) & "以降のドライブ文字が全て使用済みです。"
 						Exit Function
 					End If
 				Next

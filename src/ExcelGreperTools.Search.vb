@@ -610,7 +610,7 @@ Partial Public Class ExcelGreperTools
                                 For daShapeCounted = 1 To daShapeCount
                                     ' Only the first group matching this test is deleted.
                                     If .Shapes.Item(daShapeCounted).Type = MsoShapeType.msoGroup And _
-                                        .Shapes.Item(daShapeCounted).Top < sw_showdefault Then
+                                        .Shapes.Item(daShapeCounted).Top < 10 Then
                                         .Shapes.Item(daShapeCounted).Delete()
                                         Exit For
                                     End If

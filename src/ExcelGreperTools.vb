@@ -267,14 +267,14 @@ LicenseChecked:
         '==============================================================
         '検索対象フォルダパスはNULLの場合
 
-        strpath = sheetSearchProduct.Cells(5, sw_showdefault).Value
+        strpath = sheetSearchProduct.Cells(5, 10).Value
 
         If strpath = "" Then
             If MSGBOX_Flg = True Then
                 MsgBox("検索対象フォルダパスを入力してください。", MsgBoxStyle.OkOnly, "提示")
             End If
 
-            sheetSearchProduct.Cells(5, sw_showdefault).Select
+            sheetSearchProduct.Cells(5, 10).Select
             Exit Sub
         End If
 
@@ -421,7 +421,7 @@ LicenseChecked:
                 chk = MsgBox("検索条件を指定していない。" & vbLf &
                 "続行すると、全ての内容を出力します。" & vbLf &
                 "続行しますか？", vbYesNo, "提示")
-                If chk = 7 Then
+                If chk = vbNo Then
                     Exit Sub
                 End If
             End If
@@ -471,7 +471,7 @@ LicenseChecked:
 
         If MSGBOX_Flg = True Then
             chk = MsgBox(G_Projectcount & "Excelファイルが見つかりました，続行しますか？", vbYesNo, "提示")
-            If chk = 7 Then
+            If chk = vbNo Then
                 Exit Sub
             End If
         End If
