@@ -160,7 +160,7 @@ err:
 		Dim strReturn As String = ""
 		Dim varItem As Object
 
-		fd = appExcle.FileDialog(Microsoft.Office.Core.MsoFileDialogType.msoFileDialogFilePicker)
+		fd = appExcel.FileDialog(Microsoft.Office.Core.MsoFileDialogType.msoFileDialogFilePicker)
 		With fd
 			.Title = strtitle
 			.InitialFileName = strInitialFileName
@@ -188,7 +188,7 @@ err:
 		Dim strcheck As String = ""
 		Dim varItem As Object
 
-		fd = appExcle.FileDialog(Microsoft.Office.Core.MsoFileDialogType.msoFileDialogFolderPicker)
+		fd = appExcel.FileDialog(Microsoft.Office.Core.MsoFileDialogType.msoFileDialogFolderPicker)
 		With fd
 			.Title = strtitle
 			.InitialFileName = ""

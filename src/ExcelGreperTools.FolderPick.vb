@@ -5,7 +5,7 @@ Partial Public Class ExcelGreperTools
     ''' <summary>
     ''' Set from the Application that each start (selectExcute, G_MFolderl, hyperLinksSet) is given.
     ''' </summary>
-    Private appExcle As Microsoft.Office.Interop.Excel.Application
+    Private appExcel As Microsoft.Office.Interop.Excel.Application
 
     '正規表現オブジェクトの取得
     Private Function getRegularExpressObject(ByVal str As Object) As Object
@@ -26,11 +26,11 @@ Partial Public Class ExcelGreperTools
     Public Sub G_MFolderl(app As Microsoft.Office.Interop.Excel.Application)
         Dim FLd As String
 
-        appExcle = app
+        appExcel = app
         FLd = GetFolderPath("検索対象フォルダを選択してください。", False)
         ' Cells(8, 3) is cell C8 of the active sheet; whatever GetFolderPath returns is written
         ' there as is.
-        appExcle.ActiveSheet.Cells(8, 3).Value = FLd
+        appExcel.ActiveSheet.Cells(8, 3).Value = FLd
 
     End Sub
 

@@ -49,12 +49,12 @@ Partial Public Class ExcelGreperTools
                 End If
             Next
             ' Turned off so Excel shows no confirmation dialog for each sheet deleted.
-            Me.appExcle.DisplayAlerts = False
+            appExcel.DisplayAlerts = False
             For i = 1 To UBound(arrSheet)
                 .Worksheets(arrSheet(i)).Delete()
             Next
 
-            Me.appExcle.DisplayAlerts = True
+            appExcel.DisplayAlerts = True
         End With
     End Sub
     Private Function selectResultSheetMake()
@@ -432,12 +432,12 @@ Partial Public Class ExcelGreperTools
     Public Sub hyperLinksSet(app As Excel.Application)
         Dim linkstr As String
         Dim linksubstr As String
-        appExcle = app
+        appExcel = app
         ' F47 must hold text, because String.Replace throws on an empty or null search string. The
         ' replacement is ordinal and case-sensitive.
-        linkstr = appExcle.Worksheets("抽出").Range("F47").Value
-        linksubstr = appExcle.Worksheets("抽出").Range("F51").Value
-        Dim searchresultsheet As Object = appExcle.Worksheets("検索結果")
+        linkstr = appExcel.Worksheets("抽出").Range("F47").Value
+        linksubstr = appExcel.Worksheets("抽出").Range("F51").Value
+        Dim searchresultsheet As Object = appExcel.Worksheets("検索結果")
         ' The last result row is found from column B.
         Dim lastcell As Excel.Range = searchresultsheet.Range("B65536").End(Excel.XlDirection.xlUp)
         Dim rngbase As Excel.Range = searchresultsheet.Range("A2", lastcell)

@@ -19,7 +19,7 @@ Partial Public Class ExcelGreperTools
         slElementsize = 0
         slWithTrim = False
 
-        ' daRowDel tags the step in progress: a tagged failure is handled in EditHandler and
+        ' daStepTag names the step in progress: a tagged failure is handled in EditHandler and
         ' resumes at the next line, and an untagged one ends the whole search, so each tag must be
         ' cleared once its step is done.
         On Error GoTo EditHandler
@@ -29,7 +29,7 @@ Partial Public Class ExcelGreperTools
         Dim daAddrHandle() As Integer
         Dim daColmHandle() As Integer
         Dim daSearchAreaR() As String
-        Dim daClolors()    As String
+        Dim daColors()    As String
         Dim daPrjLoop As Long
         Dim daSearchCell 'Range
         Dim daIdx As Long
@@ -37,25 +37,25 @@ Partial Public Class ExcelGreperTools
         Dim daSearchRow As Long
         Dim daSearchSheet As Range
         Dim daKey1 As Long
-        Dim daExecuteEvalu
+        Dim daBottomCell
         Dim daSheetCount As Long
         Dim daBooksNmArry() As String
         Dim daBooksMax As Long
-        Dim daBooksFertch
-        Dim daAreas
-        Dim daFonts
+        Dim daBooksFetch
+        Dim daMatches
+        Dim daMatch
         Dim daSearchData As Boolean
         Dim daShapes As Microsoft.Office.Interop.Excel.Shape
         Dim daShapeStr As Integer
         Dim daShtStartNo As Long
-        Dim daShtEndtNo As Long
+        Dim daShtNo As Long
         Dim daShapeM As String
         Dim daShapeText As String
         Dim daShapeName As String
         Dim daShapeLeftCell As String
         Dim daShapeVert As Long
         Dim daShapeHiz As Long
-        Dim daRowDel As String
+        Dim daStepTag As String
         Dim daDeleted As Boolean
         Dim wrtfiletime As String
         Dim daPwFlg As Boolean
@@ -63,14 +63,14 @@ Partial Public Class ExcelGreperTools
 
 
         'チェック変数を初期化
-        appExcle.ScreenUpdating = False
-        appExcle.DisplayAlerts = False
-        daRowDel = ""
+        appExcel.ScreenUpdating = False
+        appExcel.DisplayAlerts = False
+        daStepTag = ""
 
-        daExecuteEvalu = ResultSheet.Cells(65536, 3)
+        daBottomCell = ResultSheet.Cells(65536, 3)
 
         ' This walks up column C from row 65536 to the last used row, and new results go below it.
-        daResultRow = daExecuteEvalu.End(XlDirection.xlUp).Row
+        daResultRow = daBottomCell.End(XlDirection.xlUp).Row
 
         '前回結果をオートフィルタを解除する
         If ResultSheet.AutoFilterMode Then
@@ -83,11 +83,11 @@ Partial Public Class ExcelGreperTools
         '水平,垂直方向のウィンドウを固定する。
         ResultSheet.Range("A2").Select()
         ' With A2 selected, freezing panes keeps the header row in view.
-        appExcle.ActiveWindow.FreezePanes = True       ' 分割の設定
+        appExcel.ActiveWindow.FreezePanes = True       ' 分割の設定
 
         ' Book arrays are used from index 1 up.
         For daPrjLoop = 1 To UBound(G_ProjectName)
-            appExcle.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount
+            appExcel.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount
             ' Each book first gets a header row with a link to its file.
             daResultRow = daResultRow + 1
             Dim strFilename As String
@@ -121,11 +121,11 @@ Partial Public Class ExcelGreperTools
                     .ReadingOrder = Microsoft.Office.Interop.Excel.Constants.xlContext
                     .MergeCells = False
                 End With
-                daRowDel = "FileDateTime"
+                daStepTag = "FileDateTime"
                 ' If the timestamp cannot be read, the handler substitutes "取得できない" and resumes at
                 ' the next line, which clears the tag.
                 wrtfiletime = FileDateTime(strFilename)
-                daRowDel = ""
+                daStepTag = ""
                 .Cells(daResultRow, 2).Value = .Cells(daResultRow, 2).Value & "ファイルの更新時間:" & wrtfiletime & ")"
                 '文字色を設定する
                 Dim daResultRowcol As String
@@ -138,16 +138,16 @@ Partial Public Class ExcelGreperTools
 
 
             '検索結果出力ファイルをＯＰＥＮする
-            daRowDel = "Open"
+            daStepTag = "Open"
 
             ' daPwFlg must be False before Open, because a failed Open only sets it through the
             ' "Open" tag in EditHandler and then resumes at the If below.
             daPwFlg = False
             ' G_PassWord is whatever the last accepted password was, so it is tried first on every
             ' later book before the user is prompted.
-            DocBook = appExcle.Workbooks.Open(getshortestpath(strFilename), , False, , G_PassWord)
+            DocBook = appExcel.Workbooks.Open(getshortestpath(strFilename), , False, , G_PassWord)
             If daPwFlg Then
-                daRowDel = "ReOpen"
+                daStepTag = "ReOpen"
                 usePassword(ArrayBook)
                 ' This value from usePassword means skip the book; the jump to SearchEnd also
                 ' bypasses the Close below.
@@ -164,7 +164,7 @@ Partial Public Class ExcelGreperTools
                     Exit Sub
                 Else
                     G_PassWord = G_inputPassWord
-                    DocBook = appExcle.Workbooks.Open(getshortestpath(strFilename), , True, , G_PassWord)
+                    DocBook = appExcel.Workbooks.Open(getshortestpath(strFilename), , True, , G_PassWord)
                 End If
             End If
 
@@ -176,7 +176,7 @@ Partial Public Class ExcelGreperTools
             DocBook.Worksheets(1).Select()
 
             ' From here on errors are untagged and end the search through the generic handler.
-            daRowDel = ""
+            daStepTag = ""
             '非表示シートの削除
             noDisplaySheetDelete(DocBook)
 
@@ -190,11 +190,11 @@ Partial Public Class ExcelGreperTools
             Dim daNumberSheetloop As Long
             daNumberSheetloop = 0
 
-            For Each daBooksFertch In DocBook.Worksheets
+            For Each daBooksFetch In DocBook.Worksheets
                 daNumberSheetloop = daNumberSheetloop + 1
                 ' Names are stored from index 1 so that an array index equals the worksheet index.
                 ReDim Preserve daBooksNmArry(daNumberSheetloop)
-                daBooksNmArry(daNumberSheetloop) = daBooksFertch.name
+                daBooksNmArry(daNumberSheetloop) = daBooksFetch.name
 
             Next
             '問題対応地央開発 SG-16 検索でシートに記録 end
@@ -219,16 +219,16 @@ Partial Public Class ExcelGreperTools
 
             If daShtStartNo <> 0 Then
                 If daShtStartNo = 999 Then
-                    daShtEndtNo = 1
+                    daShtNo = 1
                 Else
-                    daShtEndtNo = daShtStartNo
+                    daShtNo = daShtStartNo
                 End If
 
                 ' For a single sheet the loop runs once and leaves at the Else below; a sheet
                 ' number above the sheet count skips the body entirely.
-                Do While daShtStartNo <> 0 And daSheetCount >= daShtEndtNo
+                Do While daShtStartNo <> 0 And daSheetCount >= daShtNo
                     '検索対象シートをセット
-                    DocSheet = appExcle.Workbooks(ArrayBook).Worksheets(daShtEndtNo)
+                    DocSheet = appExcel.Workbooks(ArrayBook).Worksheets(daShtNo)
 
 
                     ' This formatting and the other edits below are made in the opened book only,
@@ -245,42 +245,41 @@ Partial Public Class ExcelGreperTools
                     If TextSelectFlg = True Then
 
 
-                        Dim daGyouTo As Long
                         Dim daRetsuTo As Long
+                        Dim daGyouTo As Long
 
-                        Dim daRetsuFrom As Long
+                        Dim daGyouFrom As Long
 
-                        ' daRetsuTo holds a row bound and daGyouTo a column bound, each one past
-                        ' the used range; for example UsedRange starting at row 3 with 5 rows
-                        ' gives 8.
-                        daRetsuTo = DocSheet.UsedRange.Row + DocSheet.UsedRange.Rows.Count
-                        daGyouTo = DocSheet.UsedRange.Column + DocSheet.UsedRange.Columns.Count
+                        ' daGyouTo and daRetsuTo are one past the used rows and columns; for
+                        ' example UsedRange starting at row 3 with 5 rows gives daGyouTo 8.
+                        daGyouTo = DocSheet.UsedRange.Row + DocSheet.UsedRange.Rows.Count
+                        daRetsuTo = DocSheet.UsedRange.Column + DocSheet.UsedRange.Columns.Count
 
-                        daRetsuFrom = Gyou_From
+                        daGyouFrom = Gyou_From
                         ' If Gyou_From lies below the used rows, the window shrinks to that single
                         ' row; otherwise the end is capped at Gyou_To.
-                        If Gyou_From > daRetsuTo Then
-                            daRetsuFrom = Gyou_From
-                            daRetsuTo = Gyou_From
-                        ElseIf Gyou_To < daRetsuTo Then
-                            daRetsuTo = Gyou_To
+                        If Gyou_From > daGyouTo Then
+                            daGyouFrom = Gyou_From
+                            daGyouTo = Gyou_From
+                        ElseIf Gyou_To < daGyouTo Then
+                            daGyouTo = Gyou_To
                         End If
 
                         ' At most 100 columns are searched and copied for each row.
-                        If daGyouTo > 100 Then
-                            daGyouTo = 100
+                        If daRetsuTo > 100 Then
+                            daRetsuTo = 100
                         End If
 
-                        If daRetsuFrom = daRetsuTo Then
-                            daSearchRange = DocSheet.Range(DocSheet.Cells(Gyou_From, 1), DocSheet.Cells(Gyou_From, daGyouTo))
+                        If daGyouFrom = daGyouTo Then
+                            daSearchRange = DocSheet.Range(DocSheet.Cells(Gyou_From, 1), DocSheet.Cells(Gyou_From, daRetsuTo))
                         Else
                             ' Intersect gives Nothing when the window and the used range do not
                             ' overlap; the IsNothing test below handles that case.
-                            daSearchRange = appExcle.Intersect(DocSheet.UsedRange, DocSheet.Range(DocSheet.Cells(daRetsuFrom, 1), DocSheet.Cells(daRetsuTo, daGyouTo)))
+                            daSearchRange = appExcel.Intersect(DocSheet.UsedRange, DocSheet.Range(DocSheet.Cells(daGyouFrom, 1), DocSheet.Cells(daGyouTo, daRetsuTo)))
                         End If
 
                         '検索対象のSHEET名とCELL範囲をステータスバーに出力する
-                        appExcle.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount & " " & _
+                        appExcel.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount & " " & _
                             DocBook.Name & "[" & DocSheet.Name & "] の情報を読み込んでいます"
 
                         ' In this mode the window is copied to column F without testing any key,
@@ -316,11 +315,11 @@ Partial Public Class ExcelGreperTools
                             '検索結果を書き込む配列の初期化
                             ReDim daAddrHandle(0)
                             ReDim daColmHandle(0)
-                            ReDim daClolors(0)
+                            ReDim daColors(0)
                             ReDim daSearchAreaR(0)
 
                             'sheet名、bookの開始結果行を記録する
-                            appExcle.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount & " " & _
+                            appExcel.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount & " " & _
                          DocBook.Name & "[" & DocSheet.Name & "] を検索しています。"
 
                             If IsNothing(daSearchFullAddress) Then
@@ -359,13 +358,13 @@ Partial Public Class ExcelGreperTools
 
 
                                                         '    検索結果を取得する
-                                                        daAreas = RegKey_table(daKey1).Execute(daSearchRange.Cells(daSearchRow, daSearchColm))
+                                                        daMatches = RegKey_table(daKey1).Execute(daSearchRange.Cells(daSearchRow, daSearchColm))
 
-                                                        For Each daFonts In daAreas
+                                                        For Each daMatch In daMatches
                                                             ' FirstIndex counts from 0 and Characters counts
                                                             ' from 1; for example a match at FirstIndex 4 of
                                                             ' length 3 colours characters 5 to 7.
-                                                            daSearchCell.Characters(Start:=daFonts.firstindex + 1, length:=Len(daFonts.value)).Font.Color = vbRed
+                                                            daSearchCell.Characters(Start:=daMatch.firstindex + 1, length:=Len(daMatch.value)).Font.Color = vbRed
                                                             '2010.8.20 optimize start
 
                                                             If daTmpMoji <> "" Then
@@ -373,16 +372,16 @@ Partial Public Class ExcelGreperTools
                                                                 ' Chr(10) to both sides makes the test hit only
                                                                 ' where an entry ends with the value, so "ab" is not
                                                                 ' taken as present in "abc".
-                                                                If InStr(1, daTmpMoji & Chr(10), daFonts.value & Chr(10), vbTextCompare) = 0 Then
+                                                                If InStr(1, daTmpMoji & Chr(10), daMatch.value & Chr(10), vbTextCompare) = 0 Then
                                                                     '近いを保存
                                                                     If daAddrHandle(UBound(daAddrHandle)) = daSearchRange.Cells(daSearchRow, daSearchColm).Row Then
-                                                                        If InStr(1, daClolors(UBound(daClolors)) & Chr(10), daFonts.value & Chr(10), vbTextCompare) = 0 Then
-                                                                            daTmpMoji = daTmpMoji & Chr(10) & daFonts.value
+                                                                        If InStr(1, daColors(UBound(daColors)) & Chr(10), daMatch.value & Chr(10), vbTextCompare) = 0 Then
+                                                                            daTmpMoji = daTmpMoji & Chr(10) & daMatch.value
                                                                             daPriMoji = daPriMoji & Chr(10) & RegKey_table(daKey1).Pattern
                                                                         End If
 
                                                                     Else
-                                                                        daTmpMoji = daTmpMoji & Chr(10) & daFonts.value
+                                                                        daTmpMoji = daTmpMoji & Chr(10) & daMatch.value
                                                                         daPriMoji = daPriMoji & Chr(10) & RegKey_table(daKey1).Pattern
 
                                                                     End If
@@ -390,13 +389,13 @@ Partial Public Class ExcelGreperTools
                                                             Else
                                                                 ' no hit then set new hit
                                                                 If daAddrHandle(UBound(daAddrHandle)) = daSearchRange.Cells(daSearchRow, daSearchColm).Row Then
-                                                                    If InStr(1, daClolors(UBound(daClolors)) & Chr(10), daFonts.value & Chr(10), vbTextCompare) = 0 Then
-                                                                        daTmpMoji = daFonts.value
+                                                                    If InStr(1, daColors(UBound(daColors)) & Chr(10), daMatch.value & Chr(10), vbTextCompare) = 0 Then
+                                                                        daTmpMoji = daMatch.value
                                                                         daPriMoji = RegKey_table(daKey1).Pattern
                                                                     End If
 
                                                                 Else
-                                                                    daTmpMoji = daFonts.value
+                                                                    daTmpMoji = daMatch.value
                                                                     daPriMoji = RegKey_table(daKey1).Pattern
                                                                 End If
 
@@ -436,7 +435,7 @@ Partial Public Class ExcelGreperTools
                                                                 If InStr(1, StrOptionConv(daTmpMoji, upperLowerFlg, wideNarrowFlg) & Chr(10), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg) & Chr(10), vbBinaryCompare) = 0 Then
                                                                     '近いを保存
                                                                     If daAddrHandle(UBound(daAddrHandle)) = daSearchRange.Cells(daSearchRow, daSearchColm).Row Then
-                                                                        If InStr(1, daClolors(UBound(daClolors)) & Chr(10), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg) & Chr(10), vbBinaryCompare) = 0 Then
+                                                                        If InStr(1, daColors(UBound(daColors)) & Chr(10), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg) & Chr(10), vbBinaryCompare) = 0 Then
                                                                             daTmpMoji = daTmpMoji & Chr(10) & Mid(daSearchFullAddress(daSearchRow, daSearchColm).value, daIdx, Len(Key_Table(daKey1)))
                                                                             daPriMoji = daPriMoji & Chr(10) & Key_Table(daKey1)
 
@@ -450,7 +449,7 @@ Partial Public Class ExcelGreperTools
                                                             Else
                                                                 ' no hit then set new hit
                                                                 If daAddrHandle(UBound(daAddrHandle)) = daSearchRange.Cells(daSearchRow, daSearchColm).Row Then
-                                                                    If InStr(1, StrOptionConv(daClolors(UBound(daClolors)), upperLowerFlg, wideNarrowFlg) & Chr(10), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg) & Chr(10), vbBinaryCompare) = 0 Then
+                                                                    If InStr(1, StrOptionConv(daColors(UBound(daColors)), upperLowerFlg, wideNarrowFlg) & Chr(10), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg) & Chr(10), vbBinaryCompare) = 0 Then
                                                                         daTmpMoji = Mid(daSearchFullAddress(daSearchRow, daSearchColm).value, daIdx, Len(Key_Table(daKey1)))
                                                                         daPriMoji = Key_Table(daKey1)
                                                                     End If
@@ -483,8 +482,8 @@ Partial Public Class ExcelGreperTools
                                                     daAddrHandle(UBound(daAddrHandle)) = daSearchRange.Cells(daSearchRow, daSearchColm).Row
                                                     daColmHandle(UBound(daColmHandle)) = daSearchRange.Cells(daSearchRow, daSearchColm).Column
 
-                                                    ReDim Preserve daClolors(UBound(daClolors) + 1)
-                                                    daClolors(UBound(daClolors)) = CStr(daTmpMoji)
+                                                    ReDim Preserve daColors(UBound(daColors) + 1)
+                                                    daColors(UBound(daColors)) = CStr(daTmpMoji)
 
                                                     ReDim Preserve daSearchAreaR(UBound(daSearchAreaR) + 1)
                                                     daSearchAreaR(UBound(daSearchAreaR)) = daPriMoji
@@ -496,10 +495,10 @@ Partial Public Class ExcelGreperTools
                                                     If daTmpMoji <> "" Then
 
                                                         '2010/08/30 start
-                                                        If daClolors(UBound(daClolors)) = "" Then
-                                                            daClolors(UBound(daClolors)) = CStr(daTmpMoji)
+                                                        If daColors(UBound(daColors)) = "" Then
+                                                            daColors(UBound(daColors)) = CStr(daTmpMoji)
                                                         Else
-                                                            daClolors(UBound(daClolors)) = daClolors(UBound(daClolors)) & Chr(10) & daTmpMoji
+                                                            daColors(UBound(daColors)) = daColors(UBound(daColors)) & Chr(10) & daTmpMoji
                                                         End If
 
 
@@ -520,7 +519,7 @@ Partial Public Class ExcelGreperTools
                                     Next
                                 Next
                                 '検索対象のSHEET名とCELL範囲をステータスバーに出力する
-                                appExcle.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount & " " & _
+                                appExcel.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount & " " & _
                                 DocBook.Name & "[" & DocSheet.Name & "] 検索結果を作成しています。"
 
                                 '検索結果をワークシートに書き出す
@@ -528,7 +527,7 @@ Partial Public Class ExcelGreperTools
                                     Dim daColorKeys() As String
                                     Dim daMemoKeys() As String
 
-                                    daColorKeys = Split(daClolors(daSearchRow), Chr(10), , vbTextCompare)
+                                    daColorKeys = Split(daColors(daSearchRow), Chr(10), , vbTextCompare)
                                     daMemoKeys = Split(daSearchAreaR(daSearchRow), Chr(10), , vbTextCompare)
 
                                     '  SG - 47 問題対応地方開発 :: 検索シートの書式のままで検索結果も作成 18/11/2013  ::: start
@@ -536,9 +535,9 @@ Partial Public Class ExcelGreperTools
                                     For daSearchColm = 0 To UBound(daColorKeys)
 
                                         daResultRow = daResultRow + 1
-                                        ' Each result line copies the source row up to daGyouTo
+                                        ' Each result line copies the source row up to daRetsuTo
                                         ' into column F of the result sheet.
-                                        daSearchSheet = DocSheet.Range(DocSheet.Cells(daAddrHandle(daSearchRow), 1), DocSheet.Cells(daAddrHandle(daSearchRow), daGyouTo))
+                                        daSearchSheet = DocSheet.Range(DocSheet.Cells(daAddrHandle(daSearchRow), 1), DocSheet.Cells(daAddrHandle(daSearchRow), daRetsuTo))
                                         sourcelin = ResultSheet.Cells(daResultRow, 6)
                                         With ResultSheet
                                             ' Copying a row range also copies shapes lying on it;
@@ -583,7 +582,7 @@ Partial Public Class ExcelGreperTools
 
                     Else
 
-                        appExcle.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount & " " & _
+                        appExcel.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount & " " & _
                         DocBook.Name & "[" & DocSheet.Name & "] 図形を作成しています。"
 
 
@@ -592,7 +591,7 @@ Partial Public Class ExcelGreperTools
                         Dim daShapeCounted As Long
 
                         'コメント削除
-                        daRowDel = "コメント削除"
+                        daStepTag = "コメント削除"
                         daShapeCommentDel = DocSheet
 
                         With daShapeCommentDel
@@ -606,7 +605,7 @@ Partial Public Class ExcelGreperTools
                             '  結合図形解除 start
                             daShapeCount = .Shapes.Count
                             If daShapeCount >= 1 Then
-                                daRowDel = "結合図形解除"
+                                daStepTag = "結合図形解除"
                                 For daShapeCounted = 1 To daShapeCount
                                     ' Only the first group matching this test is deleted.
                                     If .Shapes.Item(daShapeCounted).Type = MsoShapeType.msoGroup And _
@@ -638,7 +637,7 @@ Partial Public Class ExcelGreperTools
                                 '  結合図形解除 end
                                 '位置座標を取得する
                                 'wordart textbox
-                                daRowDel = "図形検索"
+                                daStepTag = "図形検索"
                                 daShapeCount = .Shapes.Count
                                 For daShapeCounted = 1 To daShapeCount
 
@@ -729,15 +728,15 @@ Partial Public Class ExcelGreperTools
                             End If
 
                         End With
-                        daRowDel = ""
+                        daStepTag = ""
                     End If
 
                     ' Only the all-sheets marker steps through the sheets; the loop ends after the
                     ' last one.
                     If daShtStartNo = 999 Then
-                        daShtEndtNo = daShtEndtNo + 1
+                        daShtNo = daShtNo + 1
 
-                        If daShtEndtNo > daSheetCount Then
+                        If daShtNo > daSheetCount Then
                             Exit Do
                         End If
 
@@ -751,12 +750,12 @@ Partial Public Class ExcelGreperTools
             '次のBooksを評価する
 
             ' セッションにMemory充填防止処理を行う
-            appExcle.CutCopyMode = 0
-            appExcle.Workbooks(ArrayBook).Activate()
+            appExcel.CutCopyMode = 0
+            appExcel.Workbooks(ArrayBook).Activate()
 
             ' Closing without saving discards the highlighting, unmerging, comment clearing and
             ' ungrouping done above.
-            appExcle.ActiveWorkbook.Close(False)
+            appExcel.ActiveWorkbook.Close(False)
 
 SearchEnd:
         Next
@@ -776,27 +775,27 @@ EditHandler:
         ' The handler compares tags in lower case while the code sets "FileDateTime", "Open" and
         ' "ReOpen"; these match only because Option Compare Text makes "=" ignore case, so
         ' changing that option breaks every tagged branch.
-        If daRowDel = "filedatetime" Then
+        If daStepTag = "filedatetime" Then
             wrtfiletime = "取得できない"
             Resume Next
         End If
 
-        If daRowDel = "結合図形解除" Then
+        If daStepTag = "結合図形解除" Then
             Resume Next
         End If
 
-        If daRowDel = "図形検索" Then
+        If daStepTag = "図形検索" Then
             daShapeText = ""
             Resume Next
         End If
 
-        If daRowDel = "open" Then
+        If daStepTag = "open" Then
             daPwFlg = True
             Resume Next
         End If
 
         ' A wrong password on the second open ends the whole search, not just this book.
-        If daRowDel = "reopen" Then
+        If daStepTag = "reopen" Then
             If MSGBOX_Flg = True Then
                 MsgBox("パスワードが不正のため、検索が中止しました。", Buttons:=MsgBoxStyle.OkOnly, Title:="提示")
             End If
@@ -804,7 +803,7 @@ EditHandler:
         End If
 
         ' Excel is made visible so the user can see the state the error left behind.
-        appExcle.Visible = True
+        appExcel.Visible = True
 
         If MSGBOX_Flg = True Then
             MsgBox("検索編集のエラーが発生しました。" & vbLf & vbLf & Err.Description, Buttons:=MsgBoxStyle.OkOnly, Title:="提示")

@@ -20,7 +20,7 @@ Partial Public Class ExcelGreperTools
         Dim strDelimiter As String = "/"
         Dim licenseStr As String = ""
 
-        appExcle = app
+        appExcel = app
         MSGBOX_Flg = True
         Init_Flg = True
         G_PassWord = "1"
@@ -481,7 +481,7 @@ LicenseChecked:
         editexcute()
         app.ScreenUpdating = True
         app.StatusBar = False
-        appExcle = Nothing
+        appExcel = Nothing
         If MSGBOX_Flg = True Then
             MsgBox("検索が正常に終了しました。", vbOKOnly, "提示")
         End If

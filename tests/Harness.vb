@@ -126,7 +126,7 @@ Friend Module Harness
         End If
         app = If(app, OpenToolBook())
         Dim tools As New ExcelGreperTools()
-        SetField(tools, "appExcle", app)
+        SetField(tools, "appExcel", app)
         SetField(tools, "workbook", app.ActiveWorkbook)
         SetField(tools, "MSGBOX_Flg", True)
         SetField(tools, "G_PassWord", "1")
