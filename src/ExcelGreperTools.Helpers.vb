@@ -614,7 +614,7 @@ Partial Public Class ExcelGreperTools
                     lastpos = lastpos + 1
                     ReDim Preserve tmppath(lastpos)
                     ' The marker stops this folder from being expanded again on later passes.
-                    tmppath(lastpos) = "@root@" & G_SetEn(tmpstr(i))
+                    tmppath(lastpos) = "@Root@" & G_SetEn(tmpstr(i))
                     If tmpsubfolder.subfolders.Count > 0 Then
                         For Each subfolla In tmpsubfolder.subfolders
                             lastpos = lastpos + 1

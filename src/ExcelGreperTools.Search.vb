@@ -201,9 +201,9 @@ Partial Public Class ExcelGreperTools
 
             '検索開始、検索終了シート
             daShtStartNo = 0
-            ' Under Option Compare Text this test and Like ignore case; 999 is the marker for all
-            ' sheets, so an entered sheet number of 999 also searches every sheet.
-            If SheetNoWK = "ALlSheets" Then
+            ' 999 is the marker for all sheets, so an entered sheet number of 999 also searches
+            ' every sheet. Under Option Compare Text, Like ignores case.
+            If SheetNoWK = "ALLSheets" Then
                 daShtStartNo = 999
             ElseIf IsNumeric(SheetNoWK) = True Then
                 daShtStartNo = CInt(SheetNoWK)
@@ -772,10 +772,7 @@ SearchEnd:
         Exit Sub
 
 EditHandler:
-        ' The handler compares tags in lower case while the code sets "FileDateTime", "Open" and
-        ' "ReOpen"; these match only because Option Compare Text makes "=" ignore case, so
-        ' changing that option breaks every tagged branch.
-        If daStepTag = "filedatetime" Then
+        If daStepTag = "FileDateTime" Then
             wrtfiletime = "取得できない"
             Resume Next
         End If
@@ -789,13 +786,13 @@ EditHandler:
             Resume Next
         End If
 
-        If daStepTag = "open" Then
+        If daStepTag = "Open" Then
             daPwFlg = True
             Resume Next
         End If
 
         ' A wrong password on the second open ends the whole search, not just this book.
-        If daStepTag = "reopen" Then
+        If daStepTag = "ReOpen" Then
             If MSGBOX_Flg = True Then
                 MsgBox("パスワードが不正のため、検索が中止しました。", Buttons:=MsgBoxStyle.OkOnly, Title:="提示")
             End If

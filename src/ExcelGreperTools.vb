@@ -416,7 +416,7 @@ LicenseChecked:
         End If
 
         '検索する項目数のチェック
-        If UBound(Key_Table) = 0 And SheetNoWK = "AllSheets" And Gyou_To = 65536 Then
+        If UBound(Key_Table) = 0 And SheetNoWK = "ALLSheets" And Gyou_To = 65536 Then
             If MSGBOX_Flg = True Then
                 chk = MsgBox("検索条件を指定していない。" & vbLf &
                 "続行すると、全ての内容を出力します。" & vbLf &
