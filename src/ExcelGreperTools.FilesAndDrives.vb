@@ -184,7 +184,6 @@ err:
 
 	Private Function GetFolderPath(ByVal strtitle As String, Optional ByVal withCheckMsg As Boolean = True) As String
 		Dim fd As Office.FileDialog
-		Dim strReturn As String
 		Dim strcheck As String = ""
 		Dim varItem As Object
 
@@ -208,9 +207,7 @@ err:
 			End If
 		End With
 		fd = Nothing
-		strReturn = strcheck
-
-		Return strReturn
+		Return strcheck
 	End Function
 
 	''' <summary>
@@ -367,7 +364,7 @@ err:
 
 			' The existing temporary drive must be released before a new one can be made.
 			If daTempDriveConnected = True Then
-				If (removedrive()) Then
+				If removedrive() Then
 					If Not Createdrive(ArrayPath) Then
 						Err.Raise(17, "DriveAccess.getshortestpath(一時ドライブ接続失敗)")
 					End If
@@ -428,7 +425,7 @@ err:
 
 		tempFilePath = GetcompletePath(tgtFilePath)
 		'パス長セーフフォルダー
-		If Len(tempFilePath) <= 255 Then Return (daFsObject.FileExists(tempFilePath))
+		If Len(tempFilePath) <= 255 Then Return daFsObject.FileExists(tempFilePath)
 		'パスが長い場合短縮
 		On Error GoTo err
 
@@ -542,7 +539,7 @@ err:
 		Dim tempFolderPath As String
 		tempFolderPath = GetcompletePath(tgtFolderpath)
 		'パス長セーフフォルダー
-		If Len(tempFolderPath) <= 255 Then Return (daFsObject.folderexists(tempFolderPath))
+		If Len(tempFolderPath) <= 255 Then Return daFsObject.folderexists(tempFolderPath)
 		'パスが長い場合短縮
 		On Error GoTo err
 
@@ -600,7 +597,7 @@ err:
 	Private Function IsExistsDrive(ByVal chardrive As String) As Boolean
 		daErrorMsg = ""
 
-		Return (daFsObject.driveexists(getdrivechar(chardrive)))
+		Return daFsObject.driveexists(getdrivechar(chardrive))
 	End Function
 
 	''' <summary>

@@ -61,7 +61,7 @@ Partial Public Class ExcelGreperTools
         With workbook
             ' The copy is placed before the last sheet, so after copying it sits at Count - 1.
             .Worksheets("雛形").Copy(.Worksheets(.Sheets.Count))
-            Dim resultsheet As Excel.Worksheet = CType(.Worksheets(.Sheets.Count - 1), Excel.Worksheet)
+            Dim resultsheet As Excel.Worksheet = .Worksheets(.Sheets.Count - 1)
             ' Excel raises an error if this name is already in use. hyperLinksSet looks the sheet
             ' up by this name.
             resultsheet.Name = "検索結果"
@@ -664,7 +664,7 @@ err_exit:
         If Right(strpath, 1) <> "\" Then
             G_SetEn = strpath & "\"
         Else
-            G_SetEn = (strpath)
+            G_SetEn = strpath
         End If
     End Function
 End Class

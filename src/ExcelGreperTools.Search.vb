@@ -23,7 +23,6 @@ Partial Public Class ExcelGreperTools
         ' resumes at the next line, and an untagged one ends the whole search, so each tag must be
         ' cleared once its step is done.
         On Error GoTo EditHandler
-        Dim daSearchFullAddress As Range
         Dim daSearchRange As Range
         Dim daResultRow As Long
         Dim daAddrHandle() As Integer
@@ -95,20 +94,18 @@ Partial Public Class ExcelGreperTools
 
             '指定項目にハイパーリンクを設定する
             With ResultSheet
-                ResultSheet.Hyperlinks.Add(.Cells(daResultRow, 1), strFilename, , , "☆")
+                .Hyperlinks.Add(.Cells(daResultRow, 1), strFilename, , , "☆")
             End With
 
 
             '検索結果のテーブルに設定する
-            Dim wkmtyw As String
             Dim ArrayBook As String
             '問題対応地方開発ＳＧ－検索ツール項目変更Ｒｅｖ：3.0 start
             ArrayBook = G_ProjectName(daPrjLoop)
-            wkmtyw = ArrayBook
             '問題対応地方開発ＳＧ－検索ツール項目変更Ｒｅｖ：3.0 end
 
             With ResultSheet
-                .Cells(daResultRow, 2) = wkmtyw
+                .Cells(daResultRow, 2) = ArrayBook
                 With .Cells(daResultRow, 2)
                     .HorizontalAlignment = Microsoft.Office.Interop.Excel.Constants.xlGeneral
                     .VerticalAlignment = Microsoft.Office.Interop.Excel.Constants.xlBottom
@@ -307,7 +304,6 @@ Partial Public Class ExcelGreperTools
                             Next
                         Else
 
-                            daSearchFullAddress = daSearchRange
                             ' Unmerging lets each cell be read and highlighted on its own; the
                             ' book is closed without saving, so the source file keeps its merges.
                             If Not IsNothing(daSearchRange) Then daSearchRange.Cells.UnMerge()
@@ -322,7 +318,7 @@ Partial Public Class ExcelGreperTools
                             appExcel.StatusBar = "***EXCELファイルを検索中: " & daPrjLoop & "/" & G_Projectcount & " " & _
                          DocBook.Name & "[" & DocSheet.Name & "] を検索しています。"
 
-                            If IsNothing(daSearchFullAddress) Then
+                            If IsNothing(daSearchRange) Then
 
                             Else
                                 For daSearchRow = 1 To daSearchRange.Rows.Count
@@ -336,14 +332,14 @@ Partial Public Class ExcelGreperTools
                                         '       1行にあるデータを1セットにして検索
                                         '       1セットの検索は、キーごとに実施
 
-                                        If System.Convert.ToString(daSearchFullAddress(daSearchRow, daSearchColm)) <> "" Then
+                                        If System.Convert.ToString(daSearchRange(daSearchRow, daSearchColm)) <> "" Then
                                             daSearchData = False
                                             If RegularExpressionFlg Then
                                                 For daKey1 = 1 To UBound(RegKey_table)
 
                                                     ' 正規表現で検索を実施する
                                                     Dim daTestResult As Boolean
-                                                    daTestResult = RegKey_table(daKey1).test(daSearchFullAddress(daSearchRow, daSearchColm))
+                                                    daTestResult = RegKey_table(daKey1).test(daSearchRange(daSearchRow, daSearchColm))
 
                                                     If daTestResult Then
                                                         daSearchData = True
@@ -412,7 +408,7 @@ Partial Public Class ExcelGreperTools
                                                     ' Both sides pass through StrOptionConv and are then
                                                     ' compared binary, so case and width matching depend
                                                     ' only on upperLowerFlg and wideNarrowFlg.
-                                                    If InStr(1, StrOptionConv(daSearchFullAddress(daSearchRow, daSearchColm).value, upperLowerFlg, wideNarrowFlg), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg), vbBinaryCompare) > 0 Then
+                                                    If InStr(1, StrOptionConv(daSearchRange(daSearchRow, daSearchColm).value, upperLowerFlg, wideNarrowFlg), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg), vbBinaryCompare) > 0 Then
 
                                                         daSearchData = True
 
@@ -425,8 +421,8 @@ Partial Public Class ExcelGreperTools
                                                         End With
 
                                                         '文字型を設定する
-                                                        daIdx = InStr(1, StrOptionConv(daSearchFullAddress(daSearchRow, daSearchColm).value, upperLowerFlg, wideNarrowFlg), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg), vbBinaryCompare)
-                                                        Do While daIdx <= Len(daSearchFullAddress(daSearchRow, daSearchColm).value) And daIdx <> 0
+                                                        daIdx = InStr(1, StrOptionConv(daSearchRange(daSearchRow, daSearchColm).value, upperLowerFlg, wideNarrowFlg), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg), vbBinaryCompare)
+                                                        Do While daIdx <= Len(daSearchRange(daSearchRow, daSearchColm).value) And daIdx <> 0
                                                             daSearchCell.Characters(Start:=daIdx, length:=Len(Key_Table(daKey1))).Font.Color = vbRed
 
                                                             '2010.8.20 optimize start
@@ -436,13 +432,13 @@ Partial Public Class ExcelGreperTools
                                                                     '近いを保存
                                                                     If daAddrHandle(UBound(daAddrHandle)) = daSearchRange.Cells(daSearchRow, daSearchColm).Row Then
                                                                         If InStr(1, daColors(UBound(daColors)) & Chr(10), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg) & Chr(10), vbBinaryCompare) = 0 Then
-                                                                            daTmpMoji = daTmpMoji & Chr(10) & Mid(daSearchFullAddress(daSearchRow, daSearchColm).value, daIdx, Len(Key_Table(daKey1)))
+                                                                            daTmpMoji = daTmpMoji & Chr(10) & Mid(daSearchRange(daSearchRow, daSearchColm).value, daIdx, Len(Key_Table(daKey1)))
                                                                             daPriMoji = daPriMoji & Chr(10) & Key_Table(daKey1)
 
                                                                         End If
 
                                                                     Else
-                                                                        daTmpMoji = daTmpMoji & Chr(10) & Mid(daSearchFullAddress(daSearchRow, daSearchColm).value, daIdx, Len(Key_Table(daKey1)))
+                                                                        daTmpMoji = daTmpMoji & Chr(10) & Mid(daSearchRange(daSearchRow, daSearchColm).value, daIdx, Len(Key_Table(daKey1)))
                                                                         daPriMoji = daPriMoji & Chr(10) & Key_Table(daKey1)
                                                                     End If
                                                                 End If
@@ -450,11 +446,11 @@ Partial Public Class ExcelGreperTools
                                                                 ' no hit then set new hit
                                                                 If daAddrHandle(UBound(daAddrHandle)) = daSearchRange.Cells(daSearchRow, daSearchColm).Row Then
                                                                     If InStr(1, StrOptionConv(daColors(UBound(daColors)), upperLowerFlg, wideNarrowFlg) & Chr(10), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg) & Chr(10), vbBinaryCompare) = 0 Then
-                                                                        daTmpMoji = Mid(daSearchFullAddress(daSearchRow, daSearchColm).value, daIdx, Len(Key_Table(daKey1)))
+                                                                        daTmpMoji = Mid(daSearchRange(daSearchRow, daSearchColm).value, daIdx, Len(Key_Table(daKey1)))
                                                                         daPriMoji = Key_Table(daKey1)
                                                                     End If
                                                                 Else
-                                                                    daTmpMoji = Mid(daSearchFullAddress(daSearchRow, daSearchColm).value, daIdx, Len(Key_Table(daKey1)))
+                                                                    daTmpMoji = Mid(daSearchRange(daSearchRow, daSearchColm).value, daIdx, Len(Key_Table(daKey1)))
                                                                     daPriMoji = Key_Table(daKey1)
                                                                 End If
 
@@ -464,7 +460,7 @@ Partial Public Class ExcelGreperTools
                                                             ' occurrences are not counted twice; for example
                                                             ' "aaaa" with key "aa" is highlighted at 1 and 3,
                                                             ' and "aaa" only at 1.
-                                                            daIdx = InStr(daIdx + Len(Key_Table(daKey1)), StrOptionConv(daSearchFullAddress(daSearchRow, daSearchColm).value, upperLowerFlg, wideNarrowFlg), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg), vbBinaryCompare)
+                                                            daIdx = InStr(daIdx + Len(Key_Table(daKey1)), StrOptionConv(daSearchRange(daSearchRow, daSearchColm).value, upperLowerFlg, wideNarrowFlg), StrOptionConv(Key_Table(daKey1), upperLowerFlg, wideNarrowFlg), vbBinaryCompare)
                                                         Loop
 
                                                     End If
@@ -483,7 +479,7 @@ Partial Public Class ExcelGreperTools
                                                     daColmHandle(UBound(daColmHandle)) = daSearchRange.Cells(daSearchRow, daSearchColm).Column
 
                                                     ReDim Preserve daColors(UBound(daColors) + 1)
-                                                    daColors(UBound(daColors)) = CStr(daTmpMoji)
+                                                    daColors(UBound(daColors)) = daTmpMoji
 
                                                     ReDim Preserve daSearchAreaR(UBound(daSearchAreaR) + 1)
                                                     daSearchAreaR(UBound(daSearchAreaR)) = daPriMoji
@@ -496,7 +492,7 @@ Partial Public Class ExcelGreperTools
 
                                                         '2010/08/30 start
                                                         If daColors(UBound(daColors)) = "" Then
-                                                            daColors(UBound(daColors)) = CStr(daTmpMoji)
+                                                            daColors(UBound(daColors)) = daTmpMoji
                                                         Else
                                                             daColors(UBound(daColors)) = daColors(UBound(daColors)) & Chr(10) & daTmpMoji
                                                         End If
@@ -586,15 +582,13 @@ Partial Public Class ExcelGreperTools
                         DocBook.Name & "[" & DocSheet.Name & "] 図形を作成しています。"
 
 
-                        Dim daShapeCommentDel As Worksheet
                         Dim daShapeCount As Long
                         Dim daShapeCounted As Long
 
                         'コメント削除
                         daStepTag = "コメント削除"
-                        daShapeCommentDel = DocSheet
 
-                        With daShapeCommentDel
+                        With DocSheet
                             ' Cell comments are also members of Shapes, so clearing them keeps
                             ' them out of the shape search; A1:IV65536 is the full 256-column,
                             ' 65536-row grid.
@@ -722,8 +716,6 @@ Partial Public Class ExcelGreperTools
                                         End If
                                     End If
                                 Next
-
-                                daShapeCommentDel = Nothing
 
                             End If
 
